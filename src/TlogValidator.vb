@@ -47,6 +47,7 @@ Public Class TlogValidator
         Dim records() As String = File.ReadAllLines(fileName)
         Dim fields() As String
         Dim recordType As String
+        Dim countText As String
         Dim trailerCount As Integer
         Dim index As Integer
 
@@ -69,11 +70,12 @@ Public Class TlogValidator
             End If
         Next
 
-        ' the trailer's second field counts every record, header and trailer included
-        fields = records(mRecordCount - 1).Split(mSeparator)
-        If fields.Length < 2 OrElse Not Integer.TryParse(fields(1), trailerCount) OrElse trailerCount <> mRecordCount Then
-            Return fail("Record " & mRecordCount & ": trailer count """ & If(fields.Length < 2, "", fields(1)) & _
-                """ does not match " & mRecordCount & " records.")
+        ' fields now holds the trailer's; its second field counts every record, header and trailer
+        ' included
+        countText = If(fields.Length < 2, String.Empty, fields(1))
+        If Not Integer.TryParse(countText, trailerCount) OrElse trailerCount <> mRecordCount Then
+            Return fail("Record " & mRecordCount & ": trailer count """ & countText & """ does not match " & _
+                mRecordCount & " records.")
         End If
         Return True
     End Function

@@ -6,8 +6,8 @@ Public NotInheritable Class FileSystem
     ''' holds only valid file-name characters or the wildcards * and ?.
     ''' </summary>
     Public Shared Function IsValidFileSpec(ByVal spec As String) As Boolean
-        If Not isValidPath(spec) Then Return False
-        Return Directory.Exists(Path.GetDirectoryName(spec)) AndAlso isValidName(Path.GetFileName(spec), True)
+        Return isValidPath(spec) AndAlso Directory.Exists(Path.GetDirectoryName(spec)) AndAlso _
+            isValidName(Path.GetFileName(spec), True)
     End Function
 
     ''' <summary>

@@ -19,10 +19,12 @@ Public NotInheritable Class NameValueParser
         Dim result As New NameValueCollection
         Dim lineText As String
         Dim marker As String
+        Dim markerAt As Integer
 
         For Each lineText In File.ReadAllLines(fileName)
             For Each marker In commentMarkers
-                If lineText.Contains(marker) Then lineText = lineText.Substring(0, lineText.IndexOf(marker))
+                markerAt = lineText.IndexOf(marker)
+                If markerAt >= 0 Then lineText = lineText.Substring(0, markerAt)
             Next
             addItems(result, lineText)
         Next
