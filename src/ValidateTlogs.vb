@@ -38,9 +38,7 @@ Module ValidateTlogs
             ' reaches here.
             If showUI() Then Exit Sub
 
-            writeLogEntry(String.Empty)
             beginTime = Now()
-            writeLogEntry("- Program started")
             getCommandLineParameters()
             validateCommandLineParameters()
 
@@ -122,10 +120,11 @@ Module ValidateTlogs
                     Case "LOG"
                         paramValue = mParams.GetValues(paramKey)(0) ' command-line parameter can only have one value
                         If FileSystem.IsValidFileName(paramValue) = True Then
-                            ' The log opens here, partway through the key loop, so earlier entries
-                            ' and any failure on a key handled before LOG are never written to the
-                            ' file.
+                            ' The log opens here, partway through the key loop, so any failure on a
+                            ' key handled before LOG is never written to the file.
                             mLogWriter = New TextFileWriter(paramValue, True)
+                            writeLogEntry(String.Empty)
+                            writeLogEntry("- Program started")
                         Else
                             Throw New ApplicationException("Invalid log filename """ & paramValue & """.")
                         End If
@@ -235,7 +234,8 @@ Module ValidateTlogs
 
         Try
             ' find files matching the specified file spec
-            dirInfo = New DirectoryInfo(Path.GetDirectoryName(mTlogFileSpec))
+            ' - a spec with no folder part names files in the current folder
+            dirInfo = New DirectoryInfo(Path.GetDirectoryName(Path.Combine(".", mTlogFileSpec)))
             ' No matching files gives an empty array, so every count stays 0 and the statistics
             ' still print.
             dirFiles = dirInfo.GetFiles(Path.GetFileName(mTlogFileSpec))

@@ -89,12 +89,14 @@ Public Class JobTests
         Dim output As String
 
         MakeFiles(mDir, "in/one.tlg", "H,1" & vbLf & "D,a" & vbLf & "T,3" & vbLf, "in/two.tlg", "H,2" & vbLf & "T,2" & vbLf, _
-            "in/three.tlg", "H,3" & vbLf & "D,a" & vbLf & "T,2" & vbLf)
+            "in/three.tlg", "H,3" & vbLf & "D,a" & vbLf & "T,2" & vbLf, "here.tlg", "H,4" & vbLf & "T,2" & vbLf)
         output = run("TLOGS=in/*.tlg FORMAT=T FEEDBACK=2")
         Assert.Matches("\*\*\* Good tlog "".*one.tlg"" \(3\)", output)
         Assert.Matches("\*\*\* Good tlog "".*two.tlg"" \(2\)", output)
         Assert.Matches("\*\*\* Bad tlog "".*three.tlg"" Record 3: trailer count ""2"" does not match 3 records.", output)
         Assert.Contains("Good Tlogs:    2" & vbLf & "Bad Tlogs:     1" & vbLf & "Records Processed: 8", output)
+        ' a spec with no folder part names the tlogs in the current folder
+        Assert.Contains("Good Tlogs:    1" & vbLf & "Bad Tlogs:     0" & vbLf & "Records Processed: 2", run("TLOGS=*.tlg FORMAT=T"))
     End Sub
 
     <Fact>

@@ -2,11 +2,12 @@
 ' the members that ValidateTlogs calls.
 Public NotInheritable Class FileSystem
     ''' <summary>
-    ''' True when the folder part names a folder that exists and the file-name part is not empty and
-    ''' holds only valid file-name characters or the wildcards * and ?.
+    ''' True when the folder part (the current folder when there is none) names a folder that exists
+    ''' and the file-name part is not empty and holds only valid file-name characters or the
+    ''' wildcards * and ?.
     ''' </summary>
     Public Shared Function IsValidFileSpec(ByVal spec As String) As Boolean
-        Return isValidPath(spec) AndAlso Directory.Exists(Path.GetDirectoryName(spec)) AndAlso _
+        Return isValidPath(spec) AndAlso Directory.Exists(Path.GetDirectoryName(Path.Combine(".", spec))) AndAlso _
             isValidName(Path.GetFileName(spec), True)
     End Function
 
