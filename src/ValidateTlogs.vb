@@ -19,8 +19,6 @@ Module ValidateTlogs
     Private mGoodRecordCount As Integer
     Private mBadTlogCount As Integer
     Private mBadRecordCount As Integer
-    Private mBeginTicks As Long
-    Private mEndTicks As Long
     Private mElapsed As New TimeSpan
     Private mLogWriter As TextFileWriter
 
@@ -28,7 +26,6 @@ Module ValidateTlogs
     Public Sub Main()
         Dim beginTime As DateTime
         Dim endTime As DateTime
-        Dim elapsed As TimeSpan
 
         Try
             ' check and show usage instructions
@@ -45,8 +42,7 @@ Module ValidateTlogs
             validateTlogFiles()
 
             endTime = Now()
-            elapsed = endTime - beginTime
-            mElapsed = CType(elapsed, TimeSpan)
+            mElapsed = endTime - beginTime
 
             showStatistics()
             writeLogEntry("- Program completed")
@@ -97,7 +93,6 @@ Module ValidateTlogs
 
     Private Sub validateCommandLineParameters()
         Dim paramValue As String
-        Dim directoryInfo As DirectoryInfo
         Dim paramKey As String
 
         ' validate parameters
